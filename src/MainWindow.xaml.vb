@@ -821,7 +821,7 @@ Partial Public Class MainWindow
                         Case Else
                             FX = Uri.EscapeDataString(CType(Lng.SelectedItem, LngLine).Str1) & "&langpair=en%7Czh-CN"
                     End Select
-                    Dim RQ As WebRequest = WebRequest.Create("http://ajax.googleapis.com/ajax/services/language/translate?v=1.0&q=" & FX)
+                    Dim RQ As WebRequest = WebRequest.Create(ConfigurationManager.AppSettings("TranslateUrl") & "?v=1.0&q=" & FX)
                     RQ.Credentials = CredentialCache.DefaultCredentials
                     Dim ResPon As WebResponse = RQ.GetResponse()
                     Dim Da As String = New StreamReader(ResPon.GetResponseStream()).ReadToEnd()
@@ -1093,7 +1093,7 @@ Partial Public Class MainWindow
                     Else
                         FX = Uri.EscapeDataString(CType(Lng.SelectedItem, LngLine).Str3) & "&langpair=zh-TW%7Czh-CN"
                     End If
-                    Dim RQ As WebRequest = WebRequest.Create("http://ajax.googleapis.com/ajax/services/language/translate?v=1.0&q=" & FX)
+                    Dim RQ As WebRequest = WebRequest.Create(ConfigurationManager.AppSettings("TranslateUrl") & "?v=1.0&q=" & FX)
                     RQ.Credentials = CredentialCache.DefaultCredentials
                     Dim RES As WebResponse = RQ.GetResponse()
                     Dim Da As String = New StreamReader(RES.GetResponseStream()).ReadToEnd()
