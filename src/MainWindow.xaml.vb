@@ -182,7 +182,6 @@ Partial Public Class MainWindow
                         ElseIf FileLoad.Length > 0 Then
                             Path = FileLoad
                             FileLoad = ""
-                            Path = .FileName
                             ByteDic = GetString(My.Computer.FileSystem.ReadAllBytes(Path))
                             If ByteDic.Count = 0 Then
                                 Me.IsEnabled = True
@@ -197,7 +196,6 @@ Partial Public Class MainWindow
                         If FileLoad.Length > 0 Then
                             Path = FileLoad
                             FileLoad = ""
-                            Path = .FileName
                             ByteDic = GetString(My.Computer.FileSystem.ReadAllBytes(Path))
                             If ByteDic.Count = 0 Then
                                 Me.IsEnabled = True
@@ -215,7 +213,6 @@ Partial Public Class MainWindow
                         ' Clearing FileLoad makes the loader below show this file alone as
                         ' content, with no source column.
                         FileLoad = ""
-                        Path = .FileName
                         ByteDic = GetString(My.Computer.FileSystem.ReadAllBytes(Path))
                         If ByteDic.Count = 0 Then
                             Me.IsEnabled = True
