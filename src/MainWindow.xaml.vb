@@ -591,15 +591,13 @@ Partial Public Class MainWindow
     Private Function SaveOutSub(ByVal LL As IEnumerable, ByVal IsAll As Boolean) As String
         SaveOutSub = ""
         Try
-            ' II counts every item in LL, including those skipped by the filter, so numbers follow
-            ' position in the selection.
-            Dim II As Integer = 1
+            ' Each block is numbered with its row's ID, which import matches.
             Dim SB As New StringBuilder()
             If Not IsAll Then
                 For Each L As LngLine In LL
                     ' "Untranslated" means Str3 is ordinally equal to Str1.
                     If String.CompareOrdinal(L.Str1, L.Str3) = 0 Then
-                        SB.Append(II.ToString() & vbCrLf)
+                        SB.Append(L.ID.ToString() & vbCrLf)
                         ' "||" becomes a space, so line breaks do not survive an export and
                         ' re-import.
                         If Col0.Visibility = Visibility.Visible Then SB.Append("A:" & L.Str1.Replace("||", " ") & vbCrLf)
@@ -607,16 +605,14 @@ Partial Public Class MainWindow
                         If ColB.Visibility = Visibility.Visible Then SB.Append("B:" & L.Str0.Replace("||", " ") & vbCrLf)
                         SB.Append("C:" & L.Str3.Replace("||", " ") & vbCrLf & vbCrLf)
                     End If
-                    II = II + 1
                 Next
             Else
                 For Each L As LngLine In LL
-                    SB.Append(II.ToString() & vbCrLf)
+                    SB.Append(L.ID.ToString() & vbCrLf)
                     If Col0.Visibility = Visibility.Visible Then SB.Append("A:" & L.Str1.Replace("||", " ") & vbCrLf)
                     If ColA.Visibility = Visibility.Visible Then SB.Append("A:" & L.Str2.Replace("||", " ") & vbCrLf)
                     If ColB.Visibility = Visibility.Visible Then SB.Append("B:" & L.Str0.Replace("||", " ") & vbCrLf)
                     SB.Append("C:" & L.Str3.Replace("||", " ") & vbCrLf & vbCrLf)
-                    II = II + 1
                 Next
             End If
             ' Any exception returns "", which the caller reports as nothing to export.
