@@ -816,13 +816,13 @@ Partial Public Class MainWindow
                     End Select
                     Dim RQ As WebRequest = WebRequest.Create(ConfigurationManager.AppSettings("TranslateUrl") & "?v=1.0&q=" & FX)
                     RQ.Credentials = CredentialCache.DefaultCredentials
-                    Dim ResPon As WebResponse = RQ.GetResponse()
-                    Dim Da As String = New StreamReader(ResPon.GetResponseStream()).ReadToEnd()
-                    ' The text is cut at fixed character positions, dropping the first 36 and last
-                    ' 51 characters. It is stored without JSON unescaping. A response shorter than
-                    ' 87 characters makes Mid throw, and the catch shows the message.
-                    CType(Lng.SelectedItem, LngLine).Str3 = Mid(Da, 37, Da.Length - 36 - 51)
-                    ResPon.Close()
+                    Using ResPon As WebResponse = RQ.GetResponse()
+                        Dim Da As String = New StreamReader(ResPon.GetResponseStream()).ReadToEnd()
+                        ' The text is cut at fixed character positions, dropping the first 36 and last
+                        ' 51 characters. It is stored without JSON unescaping. A response shorter than
+                        ' 87 characters makes Mid throw, and the catch shows the message.
+                        CType(Lng.SelectedItem, LngLine).Str3 = Mid(Da, 37, Da.Length - 36 - 51)
+                    End Using
 
                     Lng.Items.Refresh()
                 Else
@@ -1080,7 +1080,7 @@ Partial Public Class MainWindow
                 If Lng.SelectedItems.Count = 1 Then
                     Dim FX As String = ""
                     ' True asks for zh-CN to zh-TW and is reached from the Traditional menu item.
-                    ' False asks for the reverse. Errors here are swallowed silently.
+                    ' False asks for the reverse.
                     If Sel = True Then
                         FX = Uri.EscapeDataString(CType(Lng.SelectedItem, LngLine).Str3) & "&langpair=zh-CN%7Czh-TW"
                     Else
@@ -1088,16 +1088,17 @@ Partial Public Class MainWindow
                     End If
                     Dim RQ As WebRequest = WebRequest.Create(ConfigurationManager.AppSettings("TranslateUrl") & "?v=1.0&q=" & FX)
                     RQ.Credentials = CredentialCache.DefaultCredentials
-                    Dim RES As WebResponse = RQ.GetResponse()
-                    Dim Da As String = New StreamReader(RES.GetResponseStream()).ReadToEnd()
-                    CType(Lng.SelectedItem, LngLine).Str3 = Mid(Da, 37, Da.Length - 36 - 51)
-                    RES.Close()
+                    Using RES As WebResponse = RQ.GetResponse()
+                        Dim Da As String = New StreamReader(RES.GetResponseStream()).ReadToEnd()
+                        CType(Lng.SelectedItem, LngLine).Str3 = Mid(Da, 37, Da.Length - 36 - 51)
+                    End Using
                     Lng.Items.Refresh()
                 Else
                     MessageBox.Show("注意：每次只能选择一行内容！", "无法翻译多行", MessageBoxButton.OK, MessageBoxImage.Exclamation, MessageBoxResult.OK)
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
