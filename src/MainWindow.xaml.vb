@@ -1061,14 +1061,14 @@ Partial Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' 繁转简 / To zh-CN
+    ''' 简转繁 / To zh-TW
     ''' </summary>
     Private Sub CT(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         ChineseTurn(True)
     End Sub
 
     ''' <summary>
-    ''' 简转繁 / To zh-TW
+    ''' 繁转简 / To zh-CN
     ''' </summary>
     Private Sub TC(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         ChineseTurn(False)
