@@ -459,24 +459,21 @@ Partial Public Class MainWindow
                 Dim Str0 As New List(Of Byte)
 
                 Dim StrX As String = "0"
-                Dim IDx As Integer = 0
                 Dim StrID0 As New Dictionary(Of Integer, Byte())
                 For Each LL As LngLine In Lng.Items.SourceCollection
-                    IDx = Str0.Count
-                    StrX = Hex(IDx).PadLeft(8, "0")
+                    StrX = Hex(Str0.Count).PadLeft(8, "0")
                     ' "||" is the in-grid line-break marker and becomes CRLF again here. A literal
                     ' "||" typed by the user also turns into a line break. An empty or Nothing row
                     ' still writes its zero terminator.
                     If Not LL.Str3 Is Nothing AndAlso LL.Str3.Length > 0 Then Str0.AddRange(Encoding.UTF8.GetBytes(LL.Str3.Replace("||", vbCrLf)))
                     Str0.Add(0)
-                    Dim LL0 As LngLine = Lng.Items.Item(Lng.Items.IndexOf(LL))
                     ' New offset as 4 big-endian bytes. Example: offset 300 gives "0000012C",
                     ' which becomes 00 00 01 2C.
-                    LL0.Ad = New Byte() {CByte("&H" & Mid(StrX, 1, 2)), CByte("&H" & Mid(StrX, 3, 2)), CByte("&H" & Mid(StrX, 5, 2)), CByte("&H" & Mid(StrX, 7, 2))}
+                    LL.Ad = New Byte() {CByte("&H" & Mid(StrX, 1, 2)), CByte("&H" & Mid(StrX, 3, 2)), CByte("&H" & Mid(StrX, 5, 2)), CByte("&H" & Mid(StrX, 7, 2))}
                     ' The table lookup below keys on offsets read at open, so Num must hold each
                     ' row's original offset. A duplicate Num throws, and the save fails before
                     ' anything is written.
-                    StrID0.Add(LL0.Num, LL0.Ad)
+                    StrID0.Add(LL.Num, LL.Ad)
                 Next
                 StrID = Hex(Str0.Count).PadLeft(8, "0")
                 ' The table keeps its entry count, so the header stays IDN bytes long and this is
@@ -492,7 +489,6 @@ Partial Public Class MainWindow
 
                 Dim ByteC0 As List(Of Byte) = New List(Of Byte)()
 
-                Dim ByteCNM As Integer = 1
                 For Each ByteCM As KeyValuePair(Of Byte(), Integer) In ByteList
                     ByteC0.AddRange(ByteCM.Key)
                     ' Every original offset must map to a row. Otherwise the save aborts without
@@ -505,7 +501,6 @@ Partial Public Class MainWindow
                         IsSave = False
                         Exit Function
                     End If
-                    ByteCNM = ByteCNM + 1
                 Next
 
                 Byte1 = Byte1.Concat(ByteC0.ToArray()).ToArray()
