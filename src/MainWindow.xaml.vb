@@ -99,8 +99,8 @@ Partial Public Class MainWindow
             Dim AL As String()
             Dim BL As String()
 
-            Dim FBD As OpenFileDialog = New OpenFileDialog
-            With FBD
+            Dim OFD As OpenFileDialog = New OpenFileDialog
+            With OFD
                 .CheckFileExists = True
                 .CheckPathExists = True
                 .Multiselect = False
@@ -155,7 +155,7 @@ Partial Public Class MainWindow
                     End If
                 ElseIf FileLoad.Length > 0 Then
                     If MessageBox.Show("您没有选择任何疑问文件，是否立即在与原文相同的文件夹中新建一个译文文件？", "是否新建", MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.Yes Then
-                        Dim ODB As New SaveFileDialog With _
+                        Dim SFD As New SaveFileDialog With _
                     {.Title = "选择要保存的文件位置和文件名", _
                      .CheckFileExists = False, _
                      .CheckPathExists = True, _
@@ -168,11 +168,11 @@ Partial Public Class MainWindow
                      .AddExtension = True, _
                      .OverwritePrompt = True, _
                      .CreatePrompt = True}
-                        If ODB.ShowDialog = True Then
+                        If SFD.ShowDialog = True Then
                             ' The new translation starts as a copy of the source, overwriting any
                             ' file of that name.
-                            My.Computer.FileSystem.CopyFile(FileLoad, ODB.FileName, True)
-                            Path = ODB.FileName
+                            My.Computer.FileSystem.CopyFile(FileLoad, SFD.FileName, True)
+                            Path = SFD.FileName
                             ByteDic = GetString(My.Computer.FileSystem.ReadAllBytes(Path))
                             If ByteDic.Count = 0 Then
                                 Me.IsEnabled = True
@@ -553,7 +553,7 @@ Partial Public Class MainWindow
                 ss = SaveOutSub(Lng.SelectedItems, True)
             End If
             If ss.Length > 0 Then
-                Dim ODB As New SaveFileDialog With _
+                Dim SFD As New SaveFileDialog With _
                     {.Title = "选择要保存的文件位置和文件名", _
                      .CheckFileExists = False, _
                      .CheckPathExists = True, _
@@ -566,9 +566,9 @@ Partial Public Class MainWindow
                      .AddExtension = True, _
                      .OverwritePrompt = True, _
                      .CreatePrompt = True}
-                If ODB.ShowDialog = True Then
-                    My.Computer.FileSystem.WriteAllText(ODB.FileName, ss, False, System.Text.Encoding.UTF8)
-                    MessageBox.Show("文件已保存至：" & vbCrLf & ODB.FileName, "保存文件完成", MessageBoxButton.OK, MessageBoxImage.Information, MessageBoxResult.OK)
+                If SFD.ShowDialog = True Then
+                    My.Computer.FileSystem.WriteAllText(SFD.FileName, ss, False, System.Text.Encoding.UTF8)
+                    MessageBox.Show("文件已保存至：" & vbCrLf & SFD.FileName, "保存文件完成", MessageBoxButton.OK, MessageBoxImage.Information, MessageBoxResult.OK)
                 End If
             Else
                 MessageBox.Show("依照您的选择，没有需要保存的内容。", "保存终止", MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.OK)
