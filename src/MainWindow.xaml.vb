@@ -321,7 +321,7 @@ Partial Public Class MainWindow
     Public Function GetString(ByVal Byte1 As Byte()) As Dictionary(Of Integer, String)
         ' Any exception leaves the dictionary as filled so far. Callers treat an empty result as
         ' an unreadable file. IDN ends as the string block's start offset.
-        Dim Str1 As New Dictionary(Of Integer, String)
+        Dim StrDic As New Dictionary(Of Integer, String)
         Try
             ByteA = Byte1.Take(4).ToArray()
             IDN = 0
@@ -391,7 +391,7 @@ Partial Public Class MainWindow
                     If BX0.Count > 1 Then BX0.RemoveAt(BX0.Count - 1)
                     Str0 = Encoding.UTF8.GetString(BX0.ToArray())
                     If Str0 = vbNullChar Then Str0 = ""
-                    Str1.Add(BID, Str0)
+                    StrDic.Add(BID, Str0)
                     BX0.Clear()
                     ' BNM is the offset of the current byte, which starts the next string.
                     BID = BNM
@@ -411,10 +411,10 @@ Partial Public Class MainWindow
             If BX0.Count > 1 Then BX0.RemoveAt(BX0.Count - 1)
             Str0 = Encoding.UTF8.GetString(BX0.ToArray())
             If Str0 = vbNullChar Then Str0 = ""
-            Str1.Add(BID, Str0)
+            StrDic.Add(BID, Str0)
         Catch ex As Exception
         End Try
-        Return Str1
+        Return StrDic
     End Function
 
     ''' <summary>
@@ -456,30 +456,30 @@ Partial Public Class MainWindow
                 Dim StrID As String
                 Dim TB As String
 
-                Dim Str0 As New List(Of Byte)
+                Dim StrBlock As New List(Of Byte)
 
-                Dim StrX As String = "0"
+                Dim StrAd As String = "0"
                 Dim StrID0 As New Dictionary(Of Integer, Byte())
                 For Each LL As LngLine In Lng.Items.SourceCollection
-                    StrX = Hex(Str0.Count).PadLeft(8, "0")
+                    StrAd = Hex(StrBlock.Count).PadLeft(8, "0")
                     ' "||" is the in-grid line-break marker and becomes CRLF again here. A literal
                     ' "||" typed by the user also turns into a line break. An empty or Nothing row
                     ' still writes its zero terminator.
-                    If Not LL.Str3 Is Nothing AndAlso LL.Str3.Length > 0 Then Str0.AddRange(Encoding.UTF8.GetBytes(LL.Str3.Replace("||", vbCrLf)))
-                    Str0.Add(0)
+                    If Not LL.Str3 Is Nothing AndAlso LL.Str3.Length > 0 Then StrBlock.AddRange(Encoding.UTF8.GetBytes(LL.Str3.Replace("||", vbCrLf)))
+                    StrBlock.Add(0)
                     ' New offset as 4 big-endian bytes. Example: offset 300 gives "0000012C",
                     ' which becomes 00 00 01 2C.
-                    LL.Ad = New Byte() {CByte("&H" & Mid(StrX, 1, 2)), CByte("&H" & Mid(StrX, 3, 2)), CByte("&H" & Mid(StrX, 5, 2)), CByte("&H" & Mid(StrX, 7, 2))}
+                    LL.Ad = New Byte() {CByte("&H" & Mid(StrAd, 1, 2)), CByte("&H" & Mid(StrAd, 3, 2)), CByte("&H" & Mid(StrAd, 5, 2)), CByte("&H" & Mid(StrAd, 7, 2))}
                     ' The table lookup below keys on offsets read at open, so Num must hold each
                     ' row's original offset. A duplicate Num throws, and the save fails before
                     ' anything is written.
                     StrID0.Add(LL.Num, LL.Ad)
                 Next
-                StrID = Hex(Str0.Count).PadLeft(8, "0")
+                StrID = Hex(StrBlock.Count).PadLeft(8, "0")
                 ' The table keeps its entry count, so the header stays IDN bytes long and this is
                 ' the new total length. Example: IDN 120 plus a 1000-byte block gives 1120 = 00 00
                 ' 04 60.
-                TB = Hex(Str0.Count + IDN).PadLeft(8, "0")
+                TB = Hex(StrBlock.Count + IDN).PadLeft(8, "0")
 
                 ' Output layout mirrors GetString: ByteA, file length, ByteB, Byte0, offset table,
                 ' ByteC, block length, string block. Reordering any part corrupts the file.
@@ -506,7 +506,7 @@ Partial Public Class MainWindow
                 Byte1 = Byte1.Concat(ByteC0.ToArray()).ToArray()
                 Byte1 = Byte1.Concat(ByteC).ToArray()
                 Byte1 = Byte1.Concat(New Byte() {CByte("&H" & Mid(StrID, 1, 2)), CByte("&H" & Mid(StrID, 3, 2)), CByte("&H" & Mid(StrID, 5, 2)), CByte("&H" & Mid(StrID, 7, 2))}).ToArray()
-                Byte1 = Byte1.Concat(Str0.ToArray()).ToArray()
+                Byte1 = Byte1.Concat(StrBlock.ToArray()).ToArray()
                 ' Nothing is written before this point, so any earlier failure leaves the file
                 ' unchanged.
                 My.Computer.FileSystem.WriteAllBytes(Path, Byte1, False)
