@@ -225,7 +225,7 @@ Partial Public Class MainWindow
                     End If
                 End If
 
-                Dim LL As LngData = New LngData()
+                Dim LngD As LngData = New LngData()
                 Dim LID As Integer = 0
                 Dim TL As String()
                 If FileLoad.Length > 0 AndAlso My.Computer.FileSystem.FileExists(FileLoad) Then
@@ -275,31 +275,31 @@ Partial Public Class MainWindow
                 If selOpen1.IsChecked = False OrElse FileLoadA.Length = 0 Then
                     If (selOpen2.IsChecked = True AndAlso FileLoadB.Length > 0) Then
                         For Each LID0 As KeyValuePair(Of Integer, String) In ByteDic
-                            LL.AddRow(LID + 1, LID0.Key, TL(LID).Length, BL(LID), TL(LID), Nothing, LID0.Value.Replace(vbCrLf, "||"))
+                            LngD.AddRow(LID + 1, LID0.Key, TL(LID).Length, BL(LID), TL(LID), Nothing, LID0.Value.Replace(vbCrLf, "||"))
                             LID = LID + 1
                         Next
                     Else
                         For Each LID0 As KeyValuePair(Of Integer, String) In ByteDic
-                            LL.AddRow(LID + 1, LID0.Key, TL(LID).Length, Nothing, TL(LID), Nothing, LID0.Value.Replace(vbCrLf, "||"))
+                            LngD.AddRow(LID + 1, LID0.Key, TL(LID).Length, Nothing, TL(LID), Nothing, LID0.Value.Replace(vbCrLf, "||"))
                             LID = LID + 1
                         Next
                     End If
                 Else
                     If (selOpen2.IsChecked = True AndAlso FileLoadB.Length > 0) Then
                         For Each LID0 As KeyValuePair(Of Integer, String) In ByteDic
-                            LL.AddRow(LID + 1, LID0.Key, TL(LID).Length, BL(LID), TL(LID), AL(LID), LID0.Value.Replace(vbCrLf, "||"))
+                            LngD.AddRow(LID + 1, LID0.Key, TL(LID).Length, BL(LID), TL(LID), AL(LID), LID0.Value.Replace(vbCrLf, "||"))
                             LID = LID + 1
                         Next
                     Else
                         For Each LID0 As KeyValuePair(Of Integer, String) In ByteDic
-                            LL.AddRow(LID + 1, LID0.Key, TL(LID).Length, Nothing, TL(LID), AL(LID), LID0.Value.Replace(vbCrLf, "||"))
+                            LngD.AddRow(LID + 1, LID0.Key, TL(LID).Length, Nothing, TL(LID), AL(LID), LID0.Value.Replace(vbCrLf, "||"))
                             LID = LID + 1
                         Next
                     End If
                 End If
 
                 ' This replaces the whole row set; the grid binds to LData on this context.
-                Me.DataContext = LL
+                Me.DataContext = LngD
                 FilePath.ToolTip = Path
                 Lng.Items.Refresh()
                 ' A backup is made on every successful open and overwrites the previous one. It
@@ -412,7 +412,7 @@ Partial Public Class MainWindow
             Str0 = Encoding.UTF8.GetString(BX0.ToArray())
             If Str0 = vbNullChar Then Str0 = ""
             StrDic.Add(BID, Str0)
-        Catch ex As Exception
+        Catch
         End Try
         Return StrDic
     End Function
